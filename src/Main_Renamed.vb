@@ -327,7 +327,7 @@ Friend Class Main_Renamed
         End If
       End If
 
-      If (CheckBoxDSP.CheckState = System.Windows.Forms.CheckState.Checked) And Not FirmwareRscTexts.Fpga Is Nothing Then
+      If (CheckBoxDSP.CheckState = System.Windows.Forms.CheckState.Checked) And Not FirmwareRscTexts.Dsp Is Nothing Then
         'DSPだけ書き込みたいときの為にIf文を挿入
         If subWriteDSP(FirmwareRscTexts.Dsp, DummyDspFileNameForDebugMode) = False Then
           If SubMsg(MSG.FAIL, "") = System.Windows.Forms.DialogResult.OK Then
