@@ -68,17 +68,17 @@ Module basComm
         Dim ValueNames() As String
 
         DWLPort = Nothing
-        Dim SerialComm As RegistryKey = Registry.LocalMachine.OpenSubKey("HARDWARE\DEVICEMAP\SERIALCOMM")
-        If SerialComm Is Nothing Then Exit Sub
-        ValueNames = SerialComm.GetValueNames()
-        If ValueNames.Length > 0 Then
-            ReDim DWLPort(UBound(ValueNames))
-            For I = 0 To UBound(ValueNames)
-                DWLPort(I).PortNo = CStr(SerialComm.GetValue(ValueNames(I)))
-                DWLPort(I).PID = fncGetUsbPID(DWLPort(I).PortNo)
-            Next
-        End If
-        SerialComm.Close()
+        Using SerialComm As RegistryKey = Registry.LocalMachine.OpenSubKey("HARDWARE\DEVICEMAP\SERIALCOMM")
+            If SerialComm Is Nothing Then Exit Sub
+            ValueNames = SerialComm.GetValueNames()
+            If ValueNames.Length > 0 Then
+                ReDim DWLPort(UBound(ValueNames))
+                For I = 0 To UBound(ValueNames)
+                    DWLPort(I).PortNo = CStr(SerialComm.GetValue(ValueNames(I)))
+                    DWLPort(I).PID = fncGetUsbPID(DWLPort(I).PortNo)
+                Next
+            End If
+        End Using
     End Sub
 
     ''' <summary>
@@ -152,19 +152,22 @@ Module basComm
 
     ''' <summary>The PID_xxxx of the USB device whose port is PortNo, or "".</summary>
     Private Function fncGetUsbPID(ByVal PortNo As String) As String
-        Dim Usb As RegistryKey = Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Enum\USB")
-        If Usb Is Nothing Then Return ""
-        For Each DeviceName As String In Usb.GetSubKeyNames()
-            Dim Device As RegistryKey = Usb.OpenSubKey(DeviceName)
-            For Each InstanceName As String In Device.GetSubKeyNames()
-                Dim Parameters As RegistryKey = Device.OpenSubKey(InstanceName & "\Device Parameters")
-                If Parameters IsNot Nothing AndAlso CStr(Parameters.GetValue("PortName")) = PortNo Then
-                    ' The device key is named VID_xxxx&PID_xxxx.
-                    DeviceName = DeviceName.ToUpper()
-                    If DeviceName.Contains(STR_PACKID) Then Return Mid(DeviceName, DeviceName.IndexOf(STR_PACKID) + 1, 8)
-                End If
+        Using Usb As RegistryKey = Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Enum\USB")
+            If Usb Is Nothing Then Return ""
+            For Each DeviceName As String In Usb.GetSubKeyNames()
+                Using Device As RegistryKey = Usb.OpenSubKey(DeviceName)
+                    For Each InstanceName As String In Device.GetSubKeyNames()
+                        Using Parameters As RegistryKey = Device.OpenSubKey(InstanceName & "\Device Parameters")
+                            If Parameters IsNot Nothing AndAlso CStr(Parameters.GetValue("PortName")) = PortNo Then
+                                ' The device key is named VID_xxxx&PID_xxxx.
+                                DeviceName = DeviceName.ToUpper()
+                                If DeviceName.Contains(STR_PACKID) Then Return Mid(DeviceName, DeviceName.IndexOf(STR_PACKID) + 1, 8)
+                            End If
+                        End Using
+                    Next
+                End Using
             Next
-        Next
+        End Using
         Return ""
     End Function
 
