@@ -56,6 +56,9 @@ Module basComm
     Private Const STR_LOG_FILE As String = "CommunicationLog.txt"
 
     Private ReadOnly IsMono As Boolean = Type.GetType("Mono.Runtime") IsNot Nothing
+    ''' <summary>Mono's own SerialPort.OnDataReceived and its arguments, which raise DataReceived.</summary>
+    Private ReadOnly MonoOnDataReceived As MethodInfo = GetType(SerialPort).GetMethod("OnDataReceived", BindingFlags.NonPublic Or BindingFlags.Instance, Nothing, New Type() {GetType(SerialDataReceivedEventArgs)}, Nothing)
+    Private ReadOnly MonoDataReceivedArgs As Object() = If(IsMono, {Activator.CreateInstance(GetType(SerialDataReceivedEventArgs), BindingFlags.NonPublic Or BindingFlags.Instance, Nothing, New Object() {SerialData.Chars}, Nothing)}, Nothing)
 
 #Region " Public Sub "
 
@@ -234,7 +237,7 @@ Module basComm
             If RxReceivedCount > 0 AndAlso RxBuffer(0) <> ACK Then Exit Do
             ' Mono never raises DataReceived itself, so SerialPort1_DataReceived is raised here.
             If IsMono AndAlso Main_Renamed.SerialPort1.IsOpen AndAlso Main_Renamed.SerialPort1.BytesToRead > 0 Then
-                GetType(SerialPort).GetMethod("OnDataReceived", BindingFlags.NonPublic Or BindingFlags.Instance, Nothing, New Type() {GetType(SerialDataReceivedEventArgs)}, Nothing).Invoke(Main_Renamed.SerialPort1, New Object() {Activator.CreateInstance(GetType(SerialDataReceivedEventArgs), BindingFlags.NonPublic Or BindingFlags.Instance, Nothing, New Object() {SerialData.Chars}, Nothing)})
+                MonoOnDataReceived.Invoke(Main_Renamed.SerialPort1, MonoDataReceivedArgs)
             End If
             Application.DoEvents()
         Loop
