@@ -144,10 +144,12 @@ Friend Class Main_Renamed
       'Data receive event
 
       Do While SerialPort1.BytesToRead
-        ' RxReceivedCount never goes past UBound(RxBuffer) + 1.
+        ' RxReceivedCount never goes past UBound(RxBuffer) + 1; bytes beyond that are read and dropped.
         If RxReceivedCount <= UBound(RxBuffer) Then
           RxBuffer(RxReceivedCount) = SerialPort1.ReadByte()
           RxReceivedCount += 1
+        Else
+          SerialPort1.ReadByte()
         End If
       Loop
     End If
@@ -468,8 +470,8 @@ Friend Class Main_Renamed
 
   Private Sub PortNumber_SelectedIndexChanged(sender As Object, e As EventArgs) Handles PortNumber.SelectedIndexChanged
     If Not FirmwareRscTexts.PID_Num Is Nothing Then
-      ' Case-sensitive match; an empty PID passes because Contains("") is True.
-      If FirmwareRscTexts.PID_Num.Contains(DWLPort(PortNumber.SelectedIndex).PID) Then
+      ' Case-sensitive match; an empty PID is refused, as Contains("") is True.
+      If FirmwareRscTexts.PID_Num.Contains(DWLPort(PortNumber.SelectedIndex).PID) And DWLPort(PortNumber.SelectedIndex).PID <> "" Then
         ButtonGo.Enabled = True
         ButtonReadVersion.Enabled = True
         ButtonRead.Enabled = True

@@ -21,7 +21,7 @@ Module basDefine
     Public Const DEF_FPGA_CHECKSUM As Integer = &H0
     Public Const DEF_DSP_ROM_SIZE As Integer = &H100000
     Public Const DEF_DSP_SECTOR_SIZE As Integer = &H1000
-    Public Const DEF_DSP_PAGE_SIZE As Integer = &H70000
+    Public Const DEF_DSP_PAGE_SIZE As Integer = &H100
     Public Const DEF_DSP_CHECKSUM As Integer = &H70000
     Public Const DEF_CPU_PAGE_SIZE As Integer = &H100
     Public Const DEF_CPU_SECTOR_SIZE As Integer = &H1000
@@ -112,13 +112,15 @@ Module basDefine
             Dim i As Integer
 
             ' Sectors are checked in list order, and the first one whose range holds the address
-            ' is returned. UBound needs Sector to have at least one entry from AddSector.
+            ' is returned, or -1 when none does. UBound needs Sector to have at least one entry
+            ' from AddSector.
             For i = 0 To UBound(Sector)
                 If Sector(i).SectorStartAddress <= address And _
                     address < Sector(i).SectorStartAddress + Sector(i).SectorSize Then
                     Return i
                 End If
             Next
+            Return -1
         End Function
 
     End Structure

@@ -99,16 +99,18 @@ Module basFileOpen
                         ' lands in sector 1, page &H23, byte &H45 of that page.
                         sectorIndex = RecAddr \ SectorSize
                         pageIndex = (RecAddr Mod SectorSize) \ PageSize
-                        ' Sectors are added one at a time, and pages are appended only to the last
-                        ' sector. Records are therefore expected in ascending address order. An
-                        ' index beyond what was allocated raises an error and ends in Err_Handle.
+                        ' Sectors are added one at a time, each with its first page, and pages are
+                        ' appended only to the last sector, each at its own address, so sectors and
+                        ' pages that the records skip hold &HFF. Records are therefore expected in
+                        ' ascending address order. An index beyond what was allocated raises an
+                        ' error and ends in Err_Handle.
                         While (sectorIndex > UBound(RomData))
                             ReDim Preserve RomData(UBound(RomData) + 1)
-                            RomData(sectorIndex).SectorStartAddress = sectorIndex * SectorSize
-                            RomData(UBound(RomData)).AddPage(sectorIndex * SectorSize + pageIndex * PageSize, PageSize)
+                            RomData(UBound(RomData)).SectorStartAddress = UBound(RomData) * SectorSize
+                            RomData(UBound(RomData)).AddPage(UBound(RomData) * SectorSize, PageSize)
                         End While
                         While (pageIndex > UBound(RomData(UBound(RomData)).PageData))
-                            RomData(UBound(RomData)).AddPage(sectorIndex * SectorSize + pageIndex * PageSize, PageSize)
+                            RomData(UBound(RomData)).AddPage(sectorIndex * SectorSize + (UBound(RomData(UBound(RomData)).PageData) + 1) * PageSize, PageSize)
                         End While
                         RomData(sectorIndex).PageData(pageIndex).SendData(RecAddr - (sectorIndex * SectorSize + pageIndex * PageSize)) = Val("&H" & Mid(str_j, 10 + i * 2, 2) & "&")
                     Next
@@ -389,7 +391,8 @@ Err_Handle:
             val_Line = val_Line.ToUpper()                                                       ' Convert to upper case
             val_Line = val_Line.Replace(vbTab, " ")
             ' Upper-casing first lets "0x" match here. The 0x, &H and $ prefixes are stripped so
-            ' every value is bare hex before "&H" is prepended below.
+            ' every value is bare hex before "&H" is prepended below. The "&" appended there makes
+            ' Val return a Long, so a value like 8000 stays positive.
             val_Line = val_Line.Replace("0X", "")
             val_Line = val_Line.Replace("&H", "")
             val_Line = val_Line.Replace("$", "")
@@ -419,22 +422,22 @@ Err_Handle:
                     End Select
 
                 Case "FPGA_ROM_SIZE"
-                    If Val(Trim(str_RetVal(1))) <> 0 Then
-                        SizeFpga.Rom = Val("&H" & Trim(str_RetVal(1)))
+                    If Val("&H" & Trim(str_RetVal(1)) & "&") <> 0 Then
+                        SizeFpga.Rom = Val("&H" & Trim(str_RetVal(1)) & "&")
                     Else
                         SizeFpga.Rom = &H80000
                     End If
 
                 Case "FPGA_SECTOR_SIZE"
-                    If Val(Trim(str_RetVal(1))) <> 0 Then
-                        SizeFpga.Sector = Val("&H" & Trim(str_RetVal(1)))
+                    If Val("&H" & Trim(str_RetVal(1)) & "&") <> 0 Then
+                        SizeFpga.Sector = Val("&H" & Trim(str_RetVal(1)) & "&")
                     Else
                         SizeFpga.Sector = &H10000
                     End If
 
                 Case "FPGA_PAGE_SIZE"
-                    If Val(Trim(str_RetVal(1))) <> 0 Then
-                        SizeFpga.Page = Val("&H" & Trim(str_RetVal(1)))
+                    If Val("&H" & Trim(str_RetVal(1)) & "&") <> 0 Then
+                        SizeFpga.Page = Val("&H" & Trim(str_RetVal(1)) & "&")
                     Else
                         SizeFpga.Page = &H100
                     End If
@@ -442,36 +445,36 @@ Err_Handle:
                 Case "FPGA_CHECK_SUM"
                     ' A zero FPGA checksum is kept as 0, whereas a zero DSP checksum falls back to
                     ' &H70000 below.
-                    If Val("&H" & Trim(str_RetVal(1))) <> 0 Then
-                        SizeFpga.Checksum = Val("&H" & Trim(str_RetVal(1)))
+                    If Val("&H" & Trim(str_RetVal(1)) & "&") <> 0 Then
+                        SizeFpga.Checksum = Val("&H" & Trim(str_RetVal(1)) & "&")
                     Else
                         SizeFpga.Checksum = 0
                     End If
 
                 Case "DSP_ROM_SIZE"
-                    If Val(Trim(str_RetVal(1))) <> 0 Then
-                        SizeDsp.Rom = Val("&H" & Trim(str_RetVal(1)))
+                    If Val("&H" & Trim(str_RetVal(1)) & "&") <> 0 Then
+                        SizeDsp.Rom = Val("&H" & Trim(str_RetVal(1)) & "&")
                     Else
                         SizeDsp.Rom = &H100000
                     End If
 
                 Case "DSP_SECTOR_SIZE"
-                    If Val(Trim(str_RetVal(1))) <> 0 Then
-                        SizeDsp.Sector = Val("&H" & Trim(str_RetVal(1)))
+                    If Val("&H" & Trim(str_RetVal(1)) & "&") <> 0 Then
+                        SizeDsp.Sector = Val("&H" & Trim(str_RetVal(1)) & "&")
                     Else
                         SizeDsp.Sector = &H1000
                     End If
 
                 Case "DSP_PAGE_SIZE"
-                    If Val(Trim(str_RetVal(1))) <> 0 Then
-                        SizeDsp.Page = Val("&H" & Trim(str_RetVal(1)))
+                    If Val("&H" & Trim(str_RetVal(1)) & "&") <> 0 Then
+                        SizeDsp.Page = Val("&H" & Trim(str_RetVal(1)) & "&")
                     Else
-                        SizeDsp.Page = &H70000
+                        SizeDsp.Page = &H100
                     End If
 
                 Case "DSP_CHECK_SUM"
-                    If Val("&H" & Trim(str_RetVal(1))) <> 0 Then
-                        SizeDsp.Checksum = Val("&H" & Trim(str_RetVal(1)))
+                    If Val("&H" & Trim(str_RetVal(1)) & "&") <> 0 Then
+                        SizeDsp.Checksum = Val("&H" & Trim(str_RetVal(1)) & "&")
                     Else
                         SizeDsp.Checksum = &H70000
                     End If

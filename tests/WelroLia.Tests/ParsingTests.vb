@@ -19,10 +19,16 @@ Public Class ParsingTests
     End Sub
 
     <Fact>
-    Public Sub FileOpenHex_ReturnsFalseAndTells_WhenRecordsSkipASector()
+    Public Sub FileOpenHex_GivesSkippedSectorsAndPagesTheirOwnAddresses_AndTellsOfARecordThatGoesBack()
         Ui.Run(Sub()
                    Dim RomData() As stSectorData = Nothing
-                   Assert.False(fncFileOpenHex(":010200009964", "FPGA.hexout", RomData, &H100, &H10))
+                   Assert.True(fncFileOpenHex(":010230009934", "FPGA.hexout", RomData, &H100, &H10))
+                   Assert.Equal({0, &H100, &H200}, RomData.Select(Function(Sector) Sector.SectorStartAddress))
+                   Assert.Equal(&H100, RomData(1).PageData.Single().PageStartAddress)
+                   Assert.Equal({&H200, &H210, &H220, &H230}, RomData(2).PageData.Select(Function(Page) Page.PageStartAddress))
+                   Assert.Equal(&H99S, RomData(2).PageData(3).SendData(0))
+
+                   Assert.False(fncFileOpenHex(":010100005AA4" & vbLf & ":010050005A55", "FPGA.hexout", RomData, &H100, &H10))
                    Assert.Single(Ui.Messages)
                End Sub)
     End Sub
@@ -47,12 +53,12 @@ Public Class ParsingTests
         Dim Saved As Object() = {ComBaudrate, ComParity, SizeFpga, SizeDsp, SizeCpu}
         Try
             SizeCpu = New stCpuRomSizeTable
-            fncFileOpenPID(Join({"# package", "baudrate = 115200   # decimal", "PARITY=even", "FPGA_ROM_SIZE = 0x40000", "FPGA_SECTOR_SIZE = &H4000",
+            fncFileOpenPID(Join({"# package", "baudrate = 115200   # decimal", "PARITY=even", "FPGA_ROM_SIZE = 0x40000", "FPGA_SECTOR_SIZE = &H8000",
                                  "FPGA_PAGE_SIZE = $80", "FPGA_CHECK_SUM = 0", "DSP_CHECK_SUM = 0", "CPU_SECTOR = 0x0,0x1000,0x100,TRUE",
                                  "CPU_SECTOR = 0x1000, 0x1000, 0x100", "CPU_SECTOR =" & vbTab & "0x2000, 0x2000, 0x80, false"}, vbCrLf))
             Assert.Equal(115200, ComBaudrate)
             Assert.Equal(Parity.Even, ComParity)
-            Assert.Equal({&H40000, &H4000, &H80, 0}, {SizeFpga.Rom, SizeFpga.Sector, SizeFpga.Page, SizeFpga.Checksum})
+            Assert.Equal({&H40000, &H8000, &H80, 0}, {SizeFpga.Rom, SizeFpga.Sector, SizeFpga.Page, SizeFpga.Checksum})
             Assert.Equal(&H70000, SizeDsp.Checksum)
             Assert.Equal(2, SizeCpu.Sector.Length)
             Assert.Equal(New stCpuSectorInfo With {.SectorStartAddress = &H2000, .SectorSize = &H2000, .PageSize = &H80, .EraseEnable = False}, SizeCpu.Sector(1))
