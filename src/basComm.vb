@@ -3,7 +3,7 @@ Imports System.Reflection
 Imports Microsoft.Win32
 
 ''' <summary>
-''' Talks to the device over its USB virtual COM port (Main_Renamed.SerialPort1): finds the port,
+''' Talks to the device over its USB virtual COM port (Main.SerialPort1): finds the port,
 ''' asks the version, and writes, verifies and reads the flash memories in the boot loader.
 ''' </summary>
 ''' <remarks>
@@ -178,10 +178,10 @@ Module basComm
     ''' Opens SerialPort1 on the selected port, trying again every TimerPortOpen tick.
     ''' </summary>
     Private Function fncPortOpen() As Boolean
-        With Main_Renamed.SerialPort1
+        With Main.SerialPort1
             ' A run that failed may have left the port open.
             subPortClose()
-            .PortName = DWLPort(Main_Renamed.PortNumber.SelectedIndex).PortNo
+            .PortName = DWLPort(Main.PortNumber.SelectedIndex).PortNo
             .BaudRate = ComBaudrate
             .Parity = ComParity
             PortOpenRetry = 0
@@ -195,7 +195,7 @@ Module basComm
                 PortOpenRetry += 1
                 If PortOpenRetry >= PORT_OPEN_RETRY_MAX Then Return False
                 PortOpenWait = True
-                Main_Renamed.TimerPortOpen.Start()
+                Main.TimerPortOpen.Start()
                 Do While PortOpenWait = True
                     Application.DoEvents()
                 Loop
@@ -205,7 +205,7 @@ Module basComm
 
     Private Sub subPortClose()
         Try
-            If Main_Renamed.SerialPort1.IsOpen Then Main_Renamed.SerialPort1.Close()
+            If Main.SerialPort1.IsOpen Then Main.SerialPort1.Close()
         Catch ex As Exception
         End Try
     End Sub
@@ -217,7 +217,7 @@ Module basComm
         RxReceivedCount = 0
         ComStatus = COM_STS.NORMAL
         Try
-            Main_Renamed.SerialPort1.Write(Command, 0, Command.Length)
+            Main.SerialPort1.Write(Command, 0, Command.Length)
         Catch ex As Exception
             If DebugMode Then subCommunicationLogWrite(LOG_TYPE.WRITE_ERROR, ex.Message)
             Return False
@@ -231,17 +231,17 @@ Module basComm
     ''' changes ComStatus.
     ''' </summary>
     Private Function fncWaitReply(ByVal ReplySize As Integer) As Boolean
-        Main_Renamed.TimeOut.Stop()
-        Main_Renamed.TimeOut.Start()
+        Main.TimeOut.Stop()
+        Main.TimeOut.Start()
         Do While RxReceivedCount < ReplySize And ComStatus = COM_STS.NORMAL
             If RxReceivedCount > 0 AndAlso RxBuffer(0) <> ACK Then Exit Do
             ' Mono never raises DataReceived itself, so SerialPort1_DataReceived is raised here.
-            If IsMono AndAlso Main_Renamed.SerialPort1.IsOpen AndAlso Main_Renamed.SerialPort1.BytesToRead > 0 Then
-                MonoOnDataReceived.Invoke(Main_Renamed.SerialPort1, MonoDataReceivedArgs)
+            If IsMono AndAlso Main.SerialPort1.IsOpen AndAlso Main.SerialPort1.BytesToRead > 0 Then
+                MonoOnDataReceived.Invoke(Main.SerialPort1, MonoDataReceivedArgs)
             End If
             Application.DoEvents()
         Loop
-        Main_Renamed.TimeOut.Stop()
+        Main.TimeOut.Stop()
         subCommunicationDataLog(DBG.WRITE_READ_DATA, RxBuffer, RxReceivedCount)
         If RxReceivedCount >= ReplySize And ComStatus = COM_STS.NORMAL Then
             If RxBuffer(0) = ACK Then Return True
@@ -277,7 +277,7 @@ Module basComm
 
     ''' <summary>Outside debug mode, LabelMsg shows the step of the nine of a Write.</summary>
     Private Sub subShowStep(ByVal StepNo As Integer)
-        If DebugMode = False Then Main_Renamed.LabelMsg.Text = StepNo.ToString() & " / 9"
+        If DebugMode = False Then Main.LabelMsg.Text = StepNo.ToString() & " / 9"
         Application.DoEvents()
     End Sub
 

@@ -239,19 +239,19 @@ Err_Handle:
         IsPackID = False
         ' All four boxes are reset first, so a component whose text is absent ends up unchecked
         ' and disabled. Only CPU, FPGA and DSP are re-enabled below, and EEPROM stays disabled.
-        With Main_Renamed.CheckBoxCPU
+        With Main.CheckBoxCPU
             .CheckState = CheckState.Unchecked
             .Enabled = False
         End With
-        With Main_Renamed.CheckBoxFPGA
+        With Main.CheckBoxFPGA
             .CheckState = CheckState.Unchecked
             .Enabled = False
         End With
-        With Main_Renamed.CheckBoxDSP
+        With Main.CheckBoxDSP
             .CheckState = CheckState.Unchecked
             .Enabled = False
         End With
-        With Main_Renamed.CheckBoxEEPROM
+        With Main.CheckBoxEEPROM
             .CheckState = CheckState.Unchecked
             .Enabled = False
         End With
@@ -264,19 +264,19 @@ Err_Handle:
             ' enabled.
             fncFileOpenPID(FirmwareRscTexts.PID_Data)
             If (FirmwareRscTexts.Cpu IsNot Nothing) Then
-                With Main_Renamed.CheckBoxCPU
+                With Main.CheckBoxCPU
                     .CheckState = CheckState.Checked
                     .Enabled = True
                 End With
             End If
             If (FirmwareRscTexts.Fpga IsNot Nothing) Then
-                With Main_Renamed.CheckBoxFPGA
+                With Main.CheckBoxFPGA
                     .CheckState = CheckState.Checked
                     .Enabled = True
                 End With
             End If
             If (FirmwareRscTexts.Dsp IsNot Nothing) Then
-                With Main_Renamed.CheckBoxDSP
+                With Main.CheckBoxDSP
                     .CheckState = CheckState.Checked
                     .Enabled = True
                 End With
@@ -625,9 +625,9 @@ Module basMsg
         End Select
 
         ' Activating the main form and passing it as owner keeps the box in front of it.
-        Main_Renamed.Activate()
+        Main.Activate()
 
-        SubMsg = MessageBox.Show(Main_Renamed, strMsgText, "ZTX-M02RC Ver. 1.000 Updater", wButtons, wIcon)
+        SubMsg = MessageBox.Show(Main, strMsgText, "ZTX-M02RC Ver. 1.000 Updater", wButtons, wIcon)
 
 
     End Function

@@ -1,7 +1,7 @@
 Namespace My
 
     ' The compiler's My template (MyType WindowsForms) writes Sub Main into this class; the shown
-    ' form is the default instance of Main_Renamed, which basFileOpen and basMsg also use.
+    ' form is the default instance of the form Main, which basFileOpen and basMsg also use.
     Partial Friend Class MyApplication
 
         <Global.System.Diagnostics.DebuggerStepThroughAttribute()> _
@@ -14,7 +14,7 @@ Namespace My
 
         <Global.System.Diagnostics.DebuggerStepThroughAttribute()> _
         Protected Overrides Sub OnCreateMainForm()
-            Me.MainForm = Global.WelroLia.Main_Renamed
+            Me.MainForm = Global.WelroLia.Main
         End Sub
     End Class
 

@@ -7,7 +7,7 @@ Public Class JobTests
     <Fact>
     Public Sub Start_ShowsCaptionAndChecksThePackageImages()
         Ui.Run(Sub()
-                   Dim F As Main_Renamed = Ui.Form()
+                   Dim F As Main = Ui.Form()
                    Ui.CallForm("ChangeDebugMode", False)
                    Assert.Equal(STR_CAPTION, F.Text)
                    Assert.Equal(38400, ComBaudrate)
@@ -20,7 +20,7 @@ Public Class JobTests
     <Fact>
     Public Sub PortSearch_ListsEachPortWithItsPid_AndEnablesOnlyTheProductPid()
         Ui.Run(Sub()
-                   Dim F As Main_Renamed = Ui.Form()
+                   Dim F As Main = Ui.Form()
                    Ui.SetUsbDevice("PID_0999", "COM7")
                    Ui.SetSerialPort("\Device\TEST7", "COM7")
                    Try
@@ -49,7 +49,7 @@ Public Class JobTests
     <Fact>
     Public Sub Write_WritesAndVerifiesEachImage_ThenTellsSuccess()
         Ui.Run(Sub()
-                   Dim F As Main_Renamed = Ui.Form()
+                   Dim F As Main = Ui.Form()
                    Ui.CallForm("ChangeDebugMode", False)
                    ' The package holds no DSP image, so a checked DSP box adds no step.
                    F.CheckBoxDSP.Checked = True
@@ -63,7 +63,7 @@ Public Class JobTests
     <Fact>
     Public Sub DebugMode_ContinueRepeatsTheWrite_AndDumpsWhatIsSentAndTheLog()
         Ui.Run(Sub()
-                   Dim F As Main_Renamed = Ui.Form()
+                   Dim F As Main = Ui.Form()
                    ' Each pass shows its count; the second one unticks Continue.
                    Dim Stopper As EventHandler = Sub() F.cbxContinue.Checked = F.continueCounter < 2
                    Ui.CallForm("ChangeDebugMode", True)
@@ -89,7 +89,7 @@ Public Class JobTests
     <Fact>
     Public Sub Read_InDebugMode_SavesWhatTheFlashHolds()
         Ui.Run(Sub()
-                   Dim F As Main_Renamed = Ui.Form()
+                   Dim F As Main = Ui.Form()
                    Ui.CallForm("ChangeDebugMode", True)
                    Try
                        F.ButtonGo.PerformClick()
@@ -108,7 +108,7 @@ Public Class JobTests
     <Fact>
     Public Sub Unplugged_AnswersUnableToConnect_AndSearchesUntilThePortIsBack()
         Ui.Run(Sub()
-                   Dim F As Main_Renamed = Ui.Form()
+                   Dim F As Main = Ui.Form()
                    Dim SerialComm As RegistryKey = Registry.LocalMachine.OpenSubKey("HARDWARE\DEVICEMAP\SERIALCOMM")
                    Dim Names() As String = SerialComm.GetValueNames()
                    Dim Ports() As Object = Names.Select(Function(Name) SerialComm.GetValue(Name)).ToArray()
@@ -134,7 +134,7 @@ Public Class JobTests
     <Fact>
     Public Sub Exit_ClosesTheProgram()
         Ui.Run(Sub()
-                   Dim F As Main_Renamed = Ui.Form()
+                   Dim F As Main = Ui.Form()
                    F.ButtonExit.PerformClick()
                    Assert.True(F.IsDisposed)
                End Sub)

@@ -75,7 +75,7 @@ Public Class ParsingTests
     <Fact>
     Public Sub CheckPackageFolder_ChecksOnlyTheImagesThePackageHolds()
         Ui.Run(Sub()
-                   Dim F As Main_Renamed = Ui.Form()
+                   Dim F As Main = Ui.Form()
                    Dim SavedTexts As stFirmwareRscTexts = FirmwareRscTexts
                    Dim SavedCpu As stCpuRomSizeTable = SizeCpu
                    Try

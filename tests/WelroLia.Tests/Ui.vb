@@ -67,8 +67,8 @@ Friend Module Ui
     End Function
 
     ''' <summary>The program's form, shown in the stand-in line's folder as the program shows it.</summary>
-    Public Function Form() As Main_Renamed
-        Dim Shown As Main_Renamed = Global.WelroLia.My.MyProject.Forms.Main_Renamed
+    Public Function Form() As Main
+        Dim Shown As Main = Global.WelroLia.My.MyProject.Forms.Main
         If Not Shown.Visible Then
             Environment.CurrentDirectory = Environment.GetEnvironmentVariable("DEVICE_FOLDER")
             Shown.Show()
@@ -79,7 +79,7 @@ Friend Module Ui
 
     ''' <summary>Calls a private method of the form.</summary>
     Public Sub CallForm(ByVal Name As String, ParamArray Args() As Object)
-        GetType(Main_Renamed).GetMethod(Name, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Form(), Args)
+        GetType(Main).GetMethod(Name, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Form(), Args)
     End Sub
 
     ''' <summary>Pumps messages until Done or Seconds pass.</summary>

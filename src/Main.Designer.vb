@@ -1,5 +1,5 @@
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
-Partial Class Main_Renamed
+Partial Class Main
   Inherits System.Windows.Forms.Form
 
   'フォームがコンポーネントの一覧をクリーンアップするために dispose をオーバーライドします。
@@ -28,7 +28,7 @@ Partial Class Main_Renamed
   <System.Diagnostics.DebuggerStepThrough()> _
   Private Sub InitializeComponent()
     Me.components = New System.ComponentModel.Container()
-    Dim resources As System.ComponentModel.ComponentResourceManager = New System.ComponentModel.ComponentResourceManager(GetType(Main_Renamed))
+    Dim resources As System.ComponentModel.ComponentResourceManager = New System.ComponentModel.ComponentResourceManager(GetType(Main))
     Me.Timer1 = New System.Windows.Forms.Timer(Me.components)
     Me.PortNumber = New System.Windows.Forms.ComboBox()
     Me.TimeOut = New System.Windows.Forms.Timer(Me.components)
@@ -251,7 +251,7 @@ Partial Class Main_Renamed
     '
     Me.TimerSearchUSBComPort.Interval = 1000
     '
-    'Main_Renamed
+    'Main
     '
     Me.AutoScaleDimensions = New System.Drawing.SizeF(7.0!, 15.0!)
     Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
@@ -275,7 +275,7 @@ Partial Class Main_Renamed
     Me.Location = New System.Drawing.Point(3, 22)
     Me.MaximizeBox = False
     Me.MinimizeBox = False
-    Me.Name = "Main_Renamed"
+    Me.Name = "Main"
     Me.RightToLeft = System.Windows.Forms.RightToLeft.No
     Me.StartPosition = System.Windows.Forms.FormStartPosition.CenterScreen
     Me.Text = "MELNEREX Flash Writer"

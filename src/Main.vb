@@ -8,7 +8,7 @@ Imports System.Threading
 ''' Main form of the updater. Writes, reads and version queries run on the UI thread and keep the
 ''' window alive by pumping Application.DoEvents while they wait on timers.
 ''' </summary>
-Friend Class Main_Renamed
+Friend Class Main
 
   ''' <summary>
   ''' Set True before Timer1 starts and cleared by Timer1_Tick; the busy-wait loops in the button
