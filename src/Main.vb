@@ -44,7 +44,7 @@ Friend Class Main
 
     stTitleName = ""
     '＜フォームタイトル＞
-    Me.Text = stTitleName & "ZTX-M02RC Ver. 1.000 Updater"
+    Me.Text = stTitleName & STR_CAPTION
 
     'データのアップデート作業
 
@@ -503,7 +503,7 @@ Friend Class Main
     If Mode = True Then
       'Debug Modeに入る（2013.4.5　検査向けDebug Modeの一部を機構変更）
 
-      Me.Text = "ZTX-M02RC Ver. 1.000 Updater -- Debug Mode -- 130404A"
+      Me.Text = STR_CAPTION & " -- Debug Mode -- " & STR_DATE_CODE
 
       ButtonRead.Visible = True
       LabelPortSelect.Visible = True
@@ -530,7 +530,7 @@ Friend Class Main
     Else
       'Debug Modeを出る
 
-      Me.Text = "ZTX-M02RC Ver. 1.000 Updater"
+      Me.Text = STR_CAPTION
 
       ButtonRead.Visible = False
       LabelPortSelect.Visible = False

@@ -72,8 +72,8 @@ Module basFileOpen
 
         ' CRLF is collapsed before lone CR is converted, so a Windows line ending becomes one LF
         ' instead of two.
-        strRscText = strRscText.Replace(Chr(13) & Chr(10), Chr(13))  ' 521-NRP365-06 Add Start
-        strRscText = strRscText.Replace(Chr(13), Chr(10))            ' 521-NRP365-06 Add End
+        strRscText = strRscText.Replace(vbCrLf, vbCr)  ' 521-NRP365-06 Add Start
+        strRscText = strRscText.Replace(vbCr, vbLf)    ' 521-NRP365-06 Add End
 
         Do
             ' The third argument is the 1-based read position, so lngGetSize starts at 1.
@@ -374,7 +374,7 @@ Err_Handle:
         ' keys.
         SizeFpga.Checksum = &H70000
         SizeFpga.ChecksumAns = &H70000
-        SizeDsp.Checksum = &H70000
+        SizeDsp.Checksum = DEF_DSP_CHECKSUM
         SizeDsp.ChecksumAns = &H70000
 
         strRscText = strRscText.Replace(vbCrLf, vbLf)  ' 521-NRP365-06 Add Start
@@ -425,21 +425,21 @@ Err_Handle:
                     If Val("&H" & Trim(str_RetVal(1)) & "&") <> 0 Then
                         SizeFpga.Rom = Val("&H" & Trim(str_RetVal(1)) & "&")
                     Else
-                        SizeFpga.Rom = &H80000
+                        SizeFpga.Rom = DEF_FPGA_ROM_SIZE
                     End If
 
                 Case "FPGA_SECTOR_SIZE"
                     If Val("&H" & Trim(str_RetVal(1)) & "&") <> 0 Then
                         SizeFpga.Sector = Val("&H" & Trim(str_RetVal(1)) & "&")
                     Else
-                        SizeFpga.Sector = &H10000
+                        SizeFpga.Sector = DEF_FPGA_SECTOR_SIZE
                     End If
 
                 Case "FPGA_PAGE_SIZE"
                     If Val("&H" & Trim(str_RetVal(1)) & "&") <> 0 Then
                         SizeFpga.Page = Val("&H" & Trim(str_RetVal(1)) & "&")
                     Else
-                        SizeFpga.Page = &H100
+                        SizeFpga.Page = DEF_FPGA_PAGE_SIZE
                     End If
 
                 Case "FPGA_CHECK_SUM"
@@ -448,35 +448,35 @@ Err_Handle:
                     If Val("&H" & Trim(str_RetVal(1)) & "&") <> 0 Then
                         SizeFpga.Checksum = Val("&H" & Trim(str_RetVal(1)) & "&")
                     Else
-                        SizeFpga.Checksum = 0
+                        SizeFpga.Checksum = DEF_FPGA_CHECKSUM
                     End If
 
                 Case "DSP_ROM_SIZE"
                     If Val("&H" & Trim(str_RetVal(1)) & "&") <> 0 Then
                         SizeDsp.Rom = Val("&H" & Trim(str_RetVal(1)) & "&")
                     Else
-                        SizeDsp.Rom = &H100000
+                        SizeDsp.Rom = DEF_DSP_ROM_SIZE
                     End If
 
                 Case "DSP_SECTOR_SIZE"
                     If Val("&H" & Trim(str_RetVal(1)) & "&") <> 0 Then
                         SizeDsp.Sector = Val("&H" & Trim(str_RetVal(1)) & "&")
                     Else
-                        SizeDsp.Sector = &H1000
+                        SizeDsp.Sector = DEF_DSP_SECTOR_SIZE
                     End If
 
                 Case "DSP_PAGE_SIZE"
                     If Val("&H" & Trim(str_RetVal(1)) & "&") <> 0 Then
                         SizeDsp.Page = Val("&H" & Trim(str_RetVal(1)) & "&")
                     Else
-                        SizeDsp.Page = &H100
+                        SizeDsp.Page = DEF_DSP_PAGE_SIZE
                     End If
 
                 Case "DSP_CHECK_SUM"
                     If Val("&H" & Trim(str_RetVal(1)) & "&") <> 0 Then
                         SizeDsp.Checksum = Val("&H" & Trim(str_RetVal(1)) & "&")
                     Else
-                        SizeDsp.Checksum = &H70000
+                        SizeDsp.Checksum = DEF_DSP_CHECKSUM
                     End If
 
                 Case "CPU_SECTOR"
@@ -567,7 +567,7 @@ Module basMsg
 
         Select Case intMsg
             Case MSG.UNABLECONNECT
-                strMsgText = "Unable to connect to Digital Wireless." & Chr(13) & "Please be sure of the USB connection."
+                strMsgText = "Unable to connect to Digital Wireless." & vbCr & "Please be sure of the USB connection."
                 wButtons = MessageBoxButtons.OK
                 wIcon = MessageBoxIcon.Error
             Case MSG.PREMIT_SEND
@@ -579,7 +579,7 @@ Module basMsg
                 wButtons = MessageBoxButtons.OK
                 wIcon = MessageBoxIcon.Information
             Case MSG.FAIL
-                strMsgText = "Update is faild." & Chr(13) & "Please turn off the Digital Wireless and retry."
+                strMsgText = "Update is faild." & vbCr & "Please turn off the Digital Wireless and retry."
                 wButtons = MessageBoxButtons.OK
                 wIcon = MessageBoxIcon.Error
             Case MSG.NO_FILES
@@ -607,7 +607,7 @@ Module basMsg
                 wButtons = MessageBoxButtons.YesNo
                 wIcon = MessageBoxIcon.Question
             Case MSG.COMPLETE_READ
-                strMsgText = "Read rom data is complete." & Chr(13) & "Raed data are saved into the app folder."
+                strMsgText = "Read rom data is complete." & vbCr & "Raed data are saved into the app folder."
                 wButtons = MessageBoxButtons.OK
                 wIcon = MessageBoxIcon.Information
             Case MSG.VERIFY_ERROR
@@ -627,7 +627,7 @@ Module basMsg
         ' Activating the main form and passing it as owner keeps the box in front of it.
         Main.Activate()
 
-        SubMsg = MessageBox.Show(Main, strMsgText, "ZTX-M02RC Ver. 1.000 Updater", wButtons, wIcon)
+        SubMsg = MessageBox.Show(Main, strMsgText, STR_CAPTION, wButtons, wIcon)
 
 
     End Function
