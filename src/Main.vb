@@ -39,12 +39,8 @@ Friend Class Main
   '　機能　：初期処理
   '------------------------------------------------------------
   Private Sub Main_Load(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles MyBase.Load
-    Dim I As Integer
-    Dim stTitleName As String
-
-    stTitleName = ""
     '＜フォームタイトル＞
-    Me.Text = stTitleName & STR_CAPTION
+    Me.Text = STR_CAPTION
 
     'データのアップデート作業
 
@@ -364,27 +360,25 @@ Friend Class Main
 
 
 
-    If True Then
-      With ProgressBar1
-        .Visible = False
-        .Value = 0
-      End With
+    With ProgressBar1
+      .Visible = False
+      .Value = 0
+    End With
 
-      If DebugMode = True Then
-        LabelMsg.Text = ""
-      Else
-        LabelMsg.Text = "9 / 9"
-      End If
-
-      Me.Cursor = Cursors.Default
-      Call SubMsg(MSG.COMPLETE_SEND, "")
-      Application.DoEvents()
-      ' Restores the Enabled states saved before the run, by the same index.
-      For I = 0 To UBound(control_items)
-        control_items(I).Enabled = enabled_status(I)
-      Next I
-      ButtonGo.Focus()
+    If DebugMode = True Then
+      LabelMsg.Text = ""
+    Else
+      LabelMsg.Text = "9 / 9"
     End If
+
+    Me.Cursor = Cursors.Default
+    Call SubMsg(MSG.COMPLETE_SEND, "")
+    Application.DoEvents()
+    ' Restores the Enabled states saved before the run, by the same index.
+    For I = 0 To UBound(control_items)
+      control_items(I).Enabled = enabled_status(I)
+    Next I
+    ButtonGo.Focus()
   End Sub
 
 

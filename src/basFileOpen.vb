@@ -38,25 +38,19 @@ Module basFileOpen
         Dim str_j As String = ""            'データ
 
         Dim lngStartPoint As Long           'ポイント
-        Dim ChkSum As Short
         Dim lngGetSize As Long              '読込数
         Dim i As Short
-        Dim Fcnt As Integer
-        Dim ToltalSize As Integer
         Dim startAddr As Integer
         Dim RecAddr As Integer
         Dim sectorIndex As Integer
         Dim pageIndex As Integer
         Dim ExAddr As Integer
 
-        Dim str_line As String
         Dim blockSize As Integer
 
         lngGetSize = 1
         lngStartPoint = 0
-        Fcnt = 0
         blockSize = 0
-        ToltalSize = 0
         startAddr = 0
         sectorIndex = 0
         pageIndex = 0
@@ -81,7 +75,6 @@ Module basFileOpen
             If (IsReadComplete(strRscText, str_j, lngGetSize, lngStartPoint)) Then
                 Exit Do
             End If
-            str_line = Trim(str_j)
             ' Intel HEX fields by character: ':' at 1, byte count at 2, address at 4, record type
             ' at 8, data from 10. The trailing '&' makes Val return a Long, so a value like FFFF
             ' stays positive instead of reading as a negative Integer.
@@ -146,12 +139,10 @@ Err_Handle:
                                    ByRef RomData() As stSectorData, _
                                    ByVal SizeInfo As stCpuRomSizeTable) As Boolean
         Dim str_j As String = ""            'データ
-        Dim Flg As Boolean                  'Loop制御レベル
 
         Dim lngStartPoint As Long           'ポイント
         Dim lngGetSize As Long              '読込数
         Dim i As Integer
-        Dim j As Integer
         Dim BlockSize As Short
         Dim StartAddr As Integer
         Dim RecAddr As Integer
@@ -234,7 +225,6 @@ Err_Handle:
     End Function
 
     Public Function CheckPackageFolder() As Boolean
-        Dim Result As Boolean
         Dim IsPackID As Boolean
         IsPackID = False
         ' All four boxes are reset first, so a component whose text is absent ends up unchecked
@@ -284,8 +274,7 @@ Err_Handle:
         Else
             IsPackID = False
         End If
-        Result = IsPackID
-        Return Result
+        Return IsPackID
     End Function
 
     Public Sub subRomData2TextFile(ByVal Mode As Integer, ByVal RomData() As stSectorData, ByVal FileName As String)
@@ -300,8 +289,7 @@ Err_Handle:
         ' replaced by "txt". It is written into AppFolder with a SEND_ or READ_ prefix.
         Dim str_s() As String = FileName.Split("\")
         str_pFileName = str_s(UBound(str_s))
-        x = str_pFileName
-        str_s = x.Split(".")
+        str_s = str_pFileName.Split(".")
         x = str_s(UBound(str_s))
 
         ' Mode 0 dumps SendData and mode 1 dumps ReadData. Any other mode writes nothing.
