@@ -48,8 +48,8 @@ Module basFileOpen
 
         Dim blockSize As Integer
 
-        lngGetSize = 1
-        lngStartPoint = 0
+        lngStartPoint = 1
+        lngGetSize = 0
         blockSize = 0
         startAddr = 0
         sectorIndex = 0
@@ -70,9 +70,9 @@ Module basFileOpen
         strRscText = strRscText.Replace(vbCr, vbLf)    ' 521-NRP365-06 Add End
 
         Do
-            ' The third argument is the 1-based read position, so lngGetSize starts at 1.
-            ' lngStartPoint receives the length of each line consumed, LF included.
-            If (IsReadComplete(strRscText, str_j, lngGetSize, lngStartPoint)) Then
+            ' The third argument is the 1-based read position, so lngStartPoint starts at 1.
+            ' lngGetSize receives the length of each line consumed, LF included.
+            If (IsReadComplete(strRscText, str_j, lngStartPoint, lngGetSize)) Then
                 Exit Do
             End If
             ' Intel HEX fields by character: ':' at 1, byte count at 2, address at 4, record type
@@ -155,8 +155,8 @@ Err_Handle:
         sectorIndex = 0
         RecAddr = 0
 
-        lngGetSize = 1
-        lngStartPoint = 0
+        lngStartPoint = 1
+        lngGetSize = 0
 
         ' One entry per sector in SizeInfo, each taking that sector's start address. This function
         ' has no error handler, so a runtime error reaches the caller instead of returning False.
@@ -171,7 +171,7 @@ Err_Handle:
         strRscText = strRscText.Replace(vbCr, vbLf)    ' 521-NRP365-06 Add End
 
         Do
-            If (IsReadComplete(strRscText, str_j, lngGetSize, lngStartPoint)) Then
+            If (IsReadComplete(strRscText, str_j, lngStartPoint, lngGetSize)) Then
                 Exit Do
             End If
             str_line = Mid(str_j, 1, 2)
@@ -283,21 +283,21 @@ Err_Handle:
         Dim j As Integer
         Dim k As Integer
         Dim str_pFileName As String
-        Dim x As String
+        Dim str_ext As String
 
         ' The dump is named after the input file's last path segment, with its extension text
         ' replaced by "txt". It is written into AppFolder with a SEND_ or READ_ prefix.
         Dim str_s() As String = FileName.Split("\")
         str_pFileName = str_s(UBound(str_s))
         str_s = str_pFileName.Split(".")
-        x = str_s(UBound(str_s))
+        str_ext = str_s(UBound(str_s))
 
         ' Mode 0 dumps SendData and mode 1 dumps ReadData. Any other mode writes nothing.
         Select Case Mode
             Case 0
                 ' Encoding.Default writes in the system ANSI code page, and False overwrites an
                 ' existing dump.
-                Dim stw As New System.IO.StreamWriter(AppFolder & "\" & "SEND_" & str_pFileName.Replace(x, "txt"), False, System.Text.Encoding.Default)
+                Dim stw As New System.IO.StreamWriter(AppFolder & "\" & "SEND_" & str_pFileName.Replace(str_ext, "txt"), False, System.Text.Encoding.Default)
                 For i = 0 To UBound(RomData)
                     stw.WriteLine("Sector : " & i.ToString() & " / Start address : " & Right("00000000" & Hex(RomData(i).SectorStartAddress), 8))
                     If (RomData(i).PageData IsNot Nothing) Then
@@ -320,7 +320,7 @@ Err_Handle:
                 Next
                 stw.Close()
             Case 1
-                Dim stw As New System.IO.StreamWriter(AppFolder & "\" & "READ_" & str_pFileName.Replace(x, "txt"), False, System.Text.Encoding.Default)
+                Dim stw As New System.IO.StreamWriter(AppFolder & "\" & "READ_" & str_pFileName.Replace(str_ext, "txt"), False, System.Text.Encoding.Default)
                 For i = 0 To UBound(RomData)
                     stw.WriteLine("Sector : " & i.ToString() & " / Start address : " & Right("00000000" & Hex(RomData(i).SectorStartAddress), 8))
                     If (RomData(i).PageData IsNot Nothing) Then
@@ -354,8 +354,8 @@ Err_Handle:
         Dim lngStartPoint As Long
         Dim lngGetSize As Long
 
-        lngGetSize = 1
-        lngStartPoint = 0
+        lngStartPoint = 1
+        lngGetSize = 0
         val_Line = ""
 
         ' The checksum defaults are set before parsing so they apply when the package omits those
@@ -369,7 +369,7 @@ Err_Handle:
         strRscText = strRscText.Replace(vbCr, vbLf)    ' 521-NRP365-06 Add End
 
         Do
-            If (IsReadComplete(strRscText, val_Line, lngGetSize, lngStartPoint)) Then
+            If (IsReadComplete(strRscText, val_Line, lngStartPoint, lngGetSize)) Then
                 Exit Do
             End If
             ' '#' starts a comment that runs to the end of the line.
